@@ -34,10 +34,10 @@ Public Class Wrapper
     Private szPath As String = My.Application.Info.DirectoryPath
     ''' <summary>
     ''' The preview file sits in an Images folder beside the application folder, e.g.
-    ''' "C:\Gadget\bin" gives "C:\Gadget\Images\PreviewImage.png". The path must contain a
-    ''' backslash.
+    ''' "C:\Gadget\bin" gives "C:\Gadget\Images\PreviewImage.png", and "/opt/Gadget/bin" gives
+    ''' "/opt/Gadget/Images/PreviewImage.png".
     ''' </summary>
-    Private szPreviewImage As String = szPath.Substring(0, szPath.LastIndexOf("\")) & "\Images\PreviewImage.png"
+    Private szPreviewImage As String = IO.Path.Combine(szPath.Substring(0, szPath.LastIndexOf(IO.Path.DirectorySeparatorChar)), "Images", "PreviewImage.png")
     Private obBitmapBackup As Bitmap = Nothing
     Private SnapModeBackup As eSnapMode = eSnapMode.ToClipBoard
 #End Region

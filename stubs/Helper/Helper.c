@@ -1,0 +1,165 @@
+/* Stand-in for the Windows Helper.dll on X11: Xlib captures the screen into libgdiplus bitmaps,
+   and a listener thread grabs the Print key. Built as libHelper.so by Helper.targets. */
+#include <X11/Xlib.h>
+#include <X11/Xutil.h>
+#include <X11/keysym.h>
+#include <pthread.h>
+#include <stdint.h>
+#include <unistd.h>
+
+typedef struct { uint32_t version; void *debug; int no_thread; int no_codecs; } GdiplusStartupInput;
+int GdiplusStartup(uintptr_t *token, const GdiplusStartupInput *input, void *output);
+int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, char *scan0, void **bitmap);
+int GdipDisposeImage(void *image);
+#define PixelFormat32bppRGB 0x22009
+
+typedef void (*PrintScreenCallback)(int mode);
+static PrintScreenCallback callback;
+static int callback_mode;
+static volatile int listening;
+static pthread_t listener;
+
+int SetPrintScreen(PrintScreenCallback pDelegate, int SnapMode)
+{
+    callback = pDelegate;
+    callback_mode = SnapMode;
+    return 1;
+}
+
+static void *Listen(void *arg)
+{
+    Display *display = arg;
+    Window root = DefaultRootWindow(display);
+    KeyCode key = XKeysymToKeycode(display, XK_Print);
+    XEvent event;
+    XGrabKey(display, key, AnyModifier, root, True, GrabModeAsync, GrabModeAsync);
+    while (listening) {
+        while (XPending(display)) {
+            XNextEvent(display, &event);
+            if (event.type == KeyPress && callback)
+                callback(callback_mode);
+        }
+        usleep(20000);
+    }
+    XUngrabKey(display, key, AnyModifier, root);
+    XCloseDisplay(display);
+    return NULL;
+}
+
+int RegisterListener(int bRegister)
+{
+    Display *display;
+    if (!bRegister) {
+        if (listening) {
+            listening = 0;
+            pthread_join(listener, NULL);
+        }
+        return 1;
+    }
+    if (listening)
+        return 1;
+    if (!(display = XOpenDisplay(NULL)))
+        return 0;
+    listening = 1;
+    pthread_create(&listener, NULL, Listen, display);
+    return 1;
+}
+
+/* Waits for a drag with the mouse and gives the rectangle from press to release. */
+static int DragRegion(Display *display, Window root, int *x, int *y, int *width, int *height)
+{
+    XEvent event;
+    if (XGrabPointer(display, root, False, ButtonPressMask | ButtonReleaseMask, GrabModeAsync,
+                     GrabModeAsync, None, None, CurrentTime) != GrabSuccess)
+        return 0;
+    do XNextEvent(display, &event); while (event.type != ButtonPress);
+    *x = event.xbutton.x_root;
+    *y = event.xbutton.y_root;
+    do XNextEvent(display, &event); while (event.type != ButtonRelease);
+    XUngrabPointer(display, CurrentTime);
+    *width = event.xbutton.x_root - *x;
+    *height = event.xbutton.y_root - *y;
+    if (*width < 0) *x += *width, *width = -*width;
+    if (*height < 0) *y += *height, *height = -*height;
+    return 1;
+}
+
+/* The bitmap handed out last and the pixels it holds, kept until the next capture. */
+static XImage *last_image;
+static void *last_bitmap;
+
+void *GetSnapType(int SnapType)
+{
+    static uintptr_t token;
+    GdiplusStartupInput input = { 1, NULL, 0, 0 };
+    Display *display;
+    Window root, focus, child;
+    XWindowAttributes screen, window;
+    int x = 0, y = 0, width, height, revert, found = 1;
+
+    if (!token)
+        GdiplusStartup(&token, &input, NULL);
+    if (last_bitmap) {
+        GdipDisposeImage(last_bitmap);
+        XDestroyImage(last_image);
+        last_bitmap = NULL;
+    }
+    last_image = NULL;
+    if (!(display = XOpenDisplay(NULL)))
+        return NULL;
+    root = DefaultRootWindow(display);
+    XGetWindowAttributes(display, root, &screen);
+    width = screen.width;
+    height = screen.height;
+    if (SnapType == 1) {
+        XGetInputFocus(display, &focus, &revert);
+        if (focus != None && focus != PointerRoot && focus != root) {
+            XGetWindowAttributes(display, focus, &window);
+            XTranslateCoordinates(display, focus, root, 0, 0, &x, &y, &child);
+            width = window.width;
+            height = window.height;
+        }
+    } else if (SnapType == 2)
+        found = DragRegion(display, root, &x, &y, &width, &height);
+    else if (SnapType != 0)
+        found = 0;
+    /* Only the part of the rectangle that lies on the screen can be read. */
+    if (x < 0) width += x, x = 0;
+    if (y < 0) height += y, y = 0;
+    if (x + width > screen.width) width = screen.width - x;
+    if (y + height > screen.height) height = screen.height - y;
+    if (found && width > 0 && height > 0)
+        last_image = XGetImage(display, root, x, y, width, height, AllPlanes, ZPixmap);
+    XCloseDisplay(display);
+    if (!last_image)
+        return NULL;
+    /* X leaves the fourth byte of each pixel zero; libgdiplus would save it as transparency. */
+    for (x = 3; last_image->bits_per_pixel == 32 && x < last_image->bytes_per_line * height; x += 4)
+        last_image->data[x] = (char)0xff;
+    if (last_image->bits_per_pixel != 32 ||
+        GdipCreateBitmapFromScan0(width, height, last_image->bytes_per_line, PixelFormat32bppRGB,
+                                  last_image->data, &last_bitmap) != 0) {
+        XDestroyImage(last_image);
+        last_image = last_bitmap = NULL;
+        return NULL;
+    }
+    return last_bitmap;
+}
+
+int ShowSettings(void)
+{
+    Display *display = XOpenDisplay(NULL);
+    Window window;
+    XEvent event;
+    if (!display)
+        return 0;
+    window = XCreateSimpleWindow(display, DefaultRootWindow(display), 100, 100, 240, 80, 1,
+                                 BlackPixel(display, 0), WhitePixel(display, 0));
+    XStoreName(display, window, "Helper settings");
+    XSelectInput(display, window, KeyPressMask | ButtonPressMask);
+    XMapRaised(display, window);
+    do XNextEvent(display, &event); while (event.type != KeyPress && event.type != ButtonPress);
+    XDestroyWindow(display, window);
+    XCloseDisplay(display);
+    return 1;
+}
