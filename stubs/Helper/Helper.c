@@ -102,9 +102,8 @@ void *GetSnapType(int SnapType)
     if (last_bitmap) {
         GdipDisposeImage(last_bitmap);
         XDestroyImage(last_image);
-        last_bitmap = NULL;
+        last_image = last_bitmap = NULL;
     }
-    last_image = NULL;
     if (!(display = XOpenDisplay(NULL)))
         return NULL;
     root = DefaultRootWindow(display);
