@@ -132,9 +132,6 @@ void *GetSnapType(int SnapType)
     XCloseDisplay(display);
     if (!last_image)
         return NULL;
-    /* X leaves the fourth byte of each pixel zero; libgdiplus would save it as transparency. */
-    for (x = 3; last_image->bits_per_pixel == 32 && x < last_image->bytes_per_line * height; x += 4)
-        last_image->data[x] = (char)0xff;
     if (last_image->bits_per_pixel != 32 ||
         GdipCreateBitmapFromScan0(width, height, last_image->bytes_per_line, PixelFormat32bppRGB,
                                   last_image->data, &last_bitmap) != 0) {
@@ -142,6 +139,10 @@ void *GetSnapType(int SnapType)
         last_image = last_bitmap = NULL;
         return NULL;
     }
+    /* The bitmap holds these pixels. X leaves the fourth byte of each one zero, which
+       libgdiplus would save as transparency. */
+    for (x = 3; x < last_image->bytes_per_line * height; x += 4)
+        last_image->data[x] = (char)0xff;
     return last_bitmap;
 }
 
