@@ -12,9 +12,12 @@ Module ScreenSnaperHelper
                                                              ByVal SnapMode As Wrapper.eSnapMode) As Boolean
 
     ''' <summary>
-    ''' Returns a native bitmap handle that Wrapper turns into a Bitmap with Image.FromHbitmap.
+    ''' Returns a native bitmap handle that Wrapper turns into a Bitmap with Image.FromHbitmap and
+    ''' then frees with DeleteObject.
     ''' </summary>
     Public Declare Function GetSnapType Lib "Helper.dll" (ByVal SnapType As eSnapType) As IntPtr
+
+    Public Declare Function DeleteObject Lib "gdi32.dll" (ByVal hObject As IntPtr) As Boolean
 
     Public Declare Function RegisterListener Lib "Helper.dll" (ByVal bRegister As Boolean) As Boolean
 

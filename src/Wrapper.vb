@@ -124,7 +124,10 @@ Public Class Wrapper
             If (obBitmapBackup IsNot Nothing) Then
                 obBitmapBackup.Dispose()
             End If
-            obBitmapBackup = Image.FromHbitmap(ScreenSnaperHelper.GetSnapType(CType(SnapType, ScreenSnaperHelper.eSnapType)))
+            Dim hBitmap As IntPtr = ScreenSnaperHelper.GetSnapType(CType(SnapType, ScreenSnaperHelper.eSnapType))
+            obBitmapBackup = Image.FromHbitmap(hBitmap)
+            ' FromHbitmap copies the bitmap, so the helper's handle is freed here.
+            ScreenSnaperHelper.DeleteObject(hBitmap)
             If (obBitmapBackup IsNot Nothing) Then
                 Select Case (SnapMode)
                     Case eSnapMode.ToPreview
@@ -206,11 +209,13 @@ Public Class Wrapper
     End Function
 
     ''' <summary>
-    ''' Returns False when the user cancels as well as on failure.
+    ''' Returns False when the user cancels, when no encoder writes the chosen format (the metafiles
+    ''' .emf and .wmf), as well as on failure.
     ''' </summary>
     Private Function SnapToImage(ByRef obBitmap As Bitmap) As Boolean
         Dim bSucceeded As Boolean = True
         Dim SFD As SaveFileDialog = Nothing
+        Dim Format As Imaging.ImageFormat = Nothing
         Try
             ' Save the member image
             SFD = New SaveFileDialog()
@@ -226,8 +231,10 @@ Public Class Wrapper
                           "Portable Network Graphics (*.png)|*.png|Tag Image File Format (*.tif)|*.tif|Windows Metafile (*.wmf)|*.wmf"
             End With
             If (SFD.ShowDialog() = DialogResult.OK) Then
-                If (obBitmap IsNot Nothing) Then
-                    obBitmap.Save(SFD.FileName, GetImageFormat(SFD.FileName))
+                Format = GetImageFormat(SFD.FileName)
+                ' Saved with a format that has no encoder, the file would get PNG data.
+                If (obBitmap IsNot Nothing AndAlso Array.Exists(Imaging.ImageCodecInfo.GetImageEncoders(), Function(Codec As Imaging.ImageCodecInfo) Codec.FormatID = Format.Guid)) Then
+                    obBitmap.Save(SFD.FileName, Format)
                 Else
                     bSucceeded = False
                 End If

@@ -62,6 +62,9 @@ Public Class WrapperTests
         Assert.Equal(ImageFormat.Png, SaveAs("shot.jpeg", Function() Gadget.GetSnap(0, Wrapper.eSnapMode.ToImage)))
         Answer("Save To Image", "key Escape")
         Assert.False(Gadget.GetSnap(0, Wrapper.eSnapMode.ToImage))
+        Answer("Save To Image", "type " & Path.Combine(Folder, "shot.emf") & " && xdotool key Return")
+        Assert.False(Gadget.GetSnap(0, Wrapper.eSnapMode.ToImage))
+        Assert.False(File.Exists(Path.Combine(Folder, "shot.emf")))
     End Sub
 
     <Fact>

@@ -9,6 +9,7 @@
 
 typedef struct { uint32_t version; void *debug; int no_thread; int no_codecs; } GdiplusStartupInput;
 int GdiplusStartup(uintptr_t *token, const GdiplusStartupInput *input, void *output);
+void GdiplusShutdown(uintptr_t token);
 int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, char *scan0, void **bitmap);
 int GdipDisposeImage(void *image);
 #define PixelFormat32bppRGB 0x22009
@@ -84,27 +85,26 @@ static int DragRegion(Display *display, Window root, int *x, int *y, int *width,
     return 1;
 }
 
-/* The bitmap handed out last and the pixels it holds, kept until the next capture. */
+/* The pixels of the bitmap handed out last, kept until the next capture. The caller frees the
+   bitmap itself with DeleteObject. */
 static XImage *last_image;
-static void *last_bitmap;
 
 void *GetSnapType(int SnapType)
 {
-    static uintptr_t token;
+    /* Opened once: X refuses a connection now and then when they come and go quickly. */
+    static Display *display;
+    uintptr_t token = 0;
     GdiplusStartupInput input = { 1, NULL, 0, 0 };
-    Display *display;
     Window root, focus, child;
     XWindowAttributes screen, window;
     int x = 0, y = 0, width, height, revert, found = 1;
+    void *bitmap = NULL;
 
-    if (!token)
-        GdiplusStartup(&token, &input, NULL);
-    if (last_bitmap) {
-        GdipDisposeImage(last_bitmap);
+    if (last_image) {
         XDestroyImage(last_image);
-        last_image = last_bitmap = NULL;
+        last_image = NULL;
     }
-    if (!(display = XOpenDisplay(NULL)))
+    if (!display && !(display = XOpenDisplay(NULL)))
         return NULL;
     root = DefaultRootWindow(display);
     XGetWindowAttributes(display, root, &screen);
@@ -129,21 +129,35 @@ void *GetSnapType(int SnapType)
     if (y + height > screen.height) height = screen.height - y;
     if (found && width > 0 && height > 0)
         last_image = XGetImage(display, root, x, y, width, height, AllPlanes, ZPixmap);
-    XCloseDisplay(display);
     if (!last_image)
         return NULL;
+    /* GDI+ must run to make the bitmap. Where System.Drawing has not started it yet, it is
+       started here (the token is then nonzero) and stopped again at once: left running, it
+       would give System.Drawing no token, and Mono then frees no Bitmap that is disposed. */
+    GdiplusStartup(&token, &input, NULL);
     if (last_image->bits_per_pixel != 32 ||
         GdipCreateBitmapFromScan0(width, height, last_image->bytes_per_line, PixelFormat32bppRGB,
-                                  last_image->data, &last_bitmap) != 0) {
+                                  last_image->data, &bitmap) != 0)
+        bitmap = NULL;
+    if (token)
+        GdiplusShutdown(token);
+    if (!bitmap) {
         XDestroyImage(last_image);
-        last_image = last_bitmap = NULL;
+        last_image = NULL;
         return NULL;
     }
     /* The bitmap holds these pixels. X leaves the fourth byte of each one zero, which
        libgdiplus would save as transparency. */
     for (x = 3; x < last_image->bytes_per_line * height; x += 4)
         last_image->data[x] = (char)0xff;
-    return last_bitmap;
+    return bitmap;
+}
+
+/* Stands in for gdi32's DeleteObject on the bitmaps that GetSnapType hands out: the
+   ScreenSnaperGadget.dll.config beside this file maps gdi32.dll here. */
+int DeleteObject(void *hObject)
+{
+    return GdipDisposeImage(hObject) == 0;
 }
 
 int ShowSettings(void)
